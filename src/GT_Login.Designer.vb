@@ -95,7 +95,7 @@ Partial Class GT_Login
         Me.MaximizeBox = False
         Me.MinimizeBox = False
         Me.Name = "GT_Login"
-        Me.StartPosition = System.Windows.Forms.FormStartPosition.CenterParent
+        Me.StartPosition = System.Windows.Forms.FormStartPosition.CenterScreen
         Me.Text = "Logowanie użytkownika GT"
         Me.ResumeLayout(False)
         Me.PerformLayout()

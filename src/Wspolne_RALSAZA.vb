@@ -73,13 +73,14 @@ Namespace Global.Wspolne_RALSAZA
 
         ''' <summary>
         ''' Runs one statement or an array of them, in the caller's transaction, and stops at the
-        ''' first failure. The failure is shown with TekstBledu when that is given.
+        ''' first failure. The failure is shown with TekstBledu when that is given. Empty statements, such as
+        ''' the one after a script's last GO, are passed over.
         ''' </summary>
         Public Function sql_Exec(Polaczenie As SqlConnection, OtworzPolaczenie As Boolean, Polecenia As Object, TekstBledu As String, Optional Transakcja As SqlTransaction = Nothing,
                                  Optional Parametry() As SqlParameter = Nothing, Optional Timeout As Integer = 30) As Boolean
             Dim lista() As String = If(TypeOf Polecenia Is String(), Polecenia, New String() {Polecenia})
             Try
-                For Each zapytanie As String In lista
+                For Each zapytanie As String In lista.Where(Function(z) z.Trim.Length > 0)
                     Using polecenie As SqlCommand = NowePolecenie(Polaczenie, OtworzPolaczenie, zapytanie, Transakcja, Parametry, Timeout)
                         Try
                             polecenie.ExecuteNonQuery()

@@ -141,7 +141,7 @@ Partial Class fm_konfiguracja_bazy
         Me.MaximizeBox = False
         Me.MinimizeBox = False
         Me.Name = "fm_konfiguracja_bazy"
-        Me.StartPosition = System.Windows.Forms.FormStartPosition.CenterParent
+        Me.StartPosition = System.Windows.Forms.FormStartPosition.CenterScreen
         Me.Text = "Konfiguracja bazy danych"
         Me.ResumeLayout(False)
         Me.PerformLayout()
