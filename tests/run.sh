@@ -1,0 +1,23 @@
+#!/usr/bin/env bash
+# Builds the program, the SQL Server stand-in and the tests, starts the stand-in on a fresh data
+# folder, runs the tests under Mono and Xvfb, and stops the stand-in.
+set -euo pipefail
+root="$(cd "$(dirname "$0")/.." && pwd)"
+port="${NALEZNOSCI_PORT:-14331}"
+dotnet build "$root/src/NaleznosciMagazyn.vbproj" -c Release -nologo -v q
+dotnet build "$root/stubs/SqlServerStandIn/SqlServerStandIn.vbproj" -c Release -nologo -v q
+dotnet build "$root/tests/NaleznosciMagazyn.Tests/NaleznosciMagazyn.Tests.vbproj" -c Release -nologo -v q
+# Form1 finds its script file from the command line up to the first dot, so the runner runs from
+# a folder whose path has none.
+run=/tmp/naleznosci_testy
+data="$(mktemp -d)"
+rm -rf "$run" && mkdir -p "$run"
+cp -r "$root/tests/NaleznosciMagazyn.Tests/bin/Release/net48/." "$run/"
+cp -r "$HOME/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/." "$run/"
+dotnet "$root/stubs/SqlServerStandIn/bin/Release/net10.0/SqlServerStandIn.dll" "$port" "$data" > "$data/standin.log" 2>&1 &
+standin=$!
+trap 'kill $standin 2>/dev/null || true; rm -rf "$data"' EXIT
+for i in $(seq 1 50); do grep -q listening "$data/standin.log" && break; sleep 0.2; done
+cd "$run"
+NALEZNOSCI_SERWER="127.0.0.1,$port" LANG=pl_PL.UTF-8 MONO_IOMAP=all \
+  xvfb-run -a mono "$run/xunit.console.exe" "$run/NaleznosciMagazyn.Tests.dll" -noappdomain -parallel none "$@"
