@@ -19,5 +19,10 @@ standin=$!
 trap 'kill $standin 2>/dev/null || true; rm -rf "$data"' EXIT
 for i in $(seq 1 50); do grep -q listening "$data/standin.log" && break; sleep 0.2; done
 cd "$run"
+status=0
 NALEZNOSCI_SERWER="127.0.0.1,$port" LANG=pl_PL.UTF-8 MONO_IOMAP=all \
-  xvfb-run -a mono "$run/xunit.console.exe" "$run/NaleznosciMagazyn.Tests.dll" -noappdomain -parallel none "$@"
+  xvfb-run -a mono "$run/xunit.console.exe" "$run/NaleznosciMagazyn.Tests.dll" -noappdomain -parallel none "$@" | tee "$data/tests.log" || status=$?
+summary=$(grep -o 'Total: [0-9]*, Errors: [0-9]*, Failed: [0-9]*, Skipped: [0-9]*' "$data/tests.log" | tail -n 1 | tr -dc '0-9 ')
+read -r total errors failed skipped <<< "$summary"
+echo "$((total - errors - failed - skipped)) passed, $((errors + failed)) failed, $skipped skipped"
+exit $status
