@@ -44,7 +44,7 @@ Partial Class Form1
         Me.ButtonRestore.Name = "ButtonRestore"
         Me.ButtonRestore.Size = New System.Drawing.Size(201, 29)
         Me.ButtonRestore.TabIndex = 1
-        Me.ButtonRestore.Text = "Przywróc skrypty SQL"
+        Me.ButtonRestore.Text = "Przywróć skrypty SQL"
         Me.ButtonRestore.UseVisualStyleBackColor = True
         '
         'Koniec

@@ -13,7 +13,8 @@ run=/tmp/naleznosci_testy
 data="$(mktemp -d)"
 rm -rf "$run" && mkdir -p "$run"
 cp -r "$root/tests/NaleznosciMagazyn.Tests/bin/Release/net48/." "$run/"
-cp -r "$HOME/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/." "$run/"
+packages="$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')"
+cp -r "$packages/xunit.runner.console/2.9.3/tools/net48/." "$run/"
 dotnet "$root/stubs/SqlServerStandIn/bin/Release/net10.0/SqlServerStandIn.dll" "$port" "$data" > "$data/standin.log" 2>&1 &
 standin=$!
 trap 'kill $standin 2>/dev/null || true; rm -rf "$data"' EXIT

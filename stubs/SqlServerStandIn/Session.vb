@@ -8,6 +8,8 @@ Public Class Session
     Private stream As Stream
     Private packetSize As Integer = 4096
     Private database As String = "master"
+    Private loginDatabase As String = "master"
+    Private resetRequested As Boolean = False
     Private db As SqliteConnection
     Private transaction As SqliteTransaction
     Public LastError As String = ""
@@ -25,6 +27,7 @@ Public Class Session
                 Dim message As Byte() = ReadMessage(type)
                 If message Is Nothing Then Exit Do
                 Dim reply As New TdsWriter
+                If resetRequested Then ResetConnection()
                 Select Case type
                     Case &H12 : PreLogin(reply)
                     Case &H10 : If Not Login7(message, reply) Then reply.Send(stream, packetSize) : Exit Do
@@ -54,9 +57,11 @@ Public Class Session
     Private Function ReadMessage(ByRef type As Byte) As Byte()
         Dim message As New MemoryStream
         Dim header(7) As Byte
+        resetRequested = False
         Do
             If Not ReadExactly(header) Then Return Nothing
             type = header(0)
+            resetRequested = resetRequested OrElse (header(1) And 8) = 8
             Dim body((header(2) * 256 + header(3)) - 9) As Byte
             If Not ReadExactly(body) Then Return Nothing
             message.Write(body, 0, body.Length)
@@ -73,6 +78,15 @@ Public Class Session
         End While
         Return True
     End Function
+
+    ''' <summary>
+    ''' A pooled connection taken again: its transaction is dropped and the login's database is current.
+    ''' </summary>
+    Private Sub ResetConnection()
+        transaction?.Dispose()
+        transaction = Nothing
+        If Not String.Equals(database, loginDatabase, StringComparison.OrdinalIgnoreCase) Then UseDatabase(loginDatabase, False)
+    End Sub
 
     Private Shared Function AllHeaders(message As Byte()) As Integer
         Return BitConverter.ToInt32(message, 0)
@@ -125,6 +139,7 @@ Public Class Session
             reply.Done(&HFD, 2, -1)
             Return False
         End Try
+        loginDatabase = database
         reply.EnvChange(1, database, "master")
         reply.EnvChangeBytes(7, TdsWriter.Collation, New Byte() {})
         reply.LoginAck()
