@@ -17,7 +17,11 @@ packages="$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //
 cp -r "$packages/xunit.runner.console/2.9.3/tools/net48/." "$run/"
 dotnet "$root/stubs/SqlServerStandIn/bin/Release/net10.0/SqlServerStandIn.dll" "$port" "$data" > "$data/standin.log" 2>&1 &
 standin=$!
-trap 'kill $standin 2>/dev/null || true; rm -rf "$data"' EXIT
+# The tests save database choices where the program keeps its own (CommonApplicationData under
+# Mono); the user's choice is put back afterwards.
+choice="/usr/share/GET IT/NaleznosciMagazynGT/konfiguracja_bazy.xml"
+[ -f "$choice" ] && cp "$choice" "$data/choice.xml"
+trap 'kill $standin 2>/dev/null || true; if [ -f "$data/choice.xml" ]; then cp "$data/choice.xml" "$choice"; else rm -f "$choice"; fi; rm -rf "$data"' EXIT
 for i in $(seq 1 50); do grep -q listening "$data/standin.log" && break; sleep 0.2; done
 cd "$run"
 status=0
