@@ -200,7 +200,7 @@ Public Class Session
         Try
             Dim statements As List(Of String) = TSql.Split(batch)
             For Each statement As String In statements
-                Statement_(statement, parameters, reply, doneToken)
+                ExecuteStatement(statement, parameters, reply, doneToken)
             Next
             If Not inProc Then reply.Done(doneToken, 0, -1)
             Return True
@@ -212,7 +212,7 @@ Public Class Session
         End Try
     End Function
 
-    Private Sub Statement_(statement As String, parameters As Dictionary(Of String, Object), reply As TdsWriter, doneToken As Byte)
+    Private Sub ExecuteStatement(statement As String, parameters As Dictionary(Of String, Object), reply As TdsWriter, doneToken As Byte)
         Dim m As Match
         Dim sql As String = TSql.Translate(statement)
         m = Regex.Match(sql, "^IF\s+(NOT\s+)?EXISTS\s*", RegexOptions.IgnoreCase)
@@ -220,7 +220,7 @@ Public Class Session
             Dim close As Integer = TSql.ClosingParen(sql, m.Length)
             Dim found As Boolean = CLng(Scalar("SELECT EXISTS " & sql.Substring(m.Length, close - m.Length + 1))) = 1
             If found Xor m.Groups(1).Success Then
-                Statement_(sql.Substring(close + 1).Trim(), parameters, reply, doneToken)
+                ExecuteStatement(sql.Substring(close + 1).Trim(), parameters, reply, doneToken)
             Else
                 reply.Done(doneToken, 1, -1)
             End If
@@ -277,7 +277,7 @@ Public Class Session
                 Dim types(names.Length - 1) As TdsWriter.ColumnType
                 For i As Integer = 0 To names.Length - 1
                     Dim column As Integer = i
-                    types(i) = TdsWriter.TypeOf_(declared(i), rows.Select(Function(v) v(column)))
+                    types(i) = TdsWriter.ColumnTypeOf(declared(i), rows.Select(Function(v) v(column)))
                 Next
                 reply.ColumnMetadata(names, types)
                 For Each values As Object() In rows

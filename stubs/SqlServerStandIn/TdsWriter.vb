@@ -112,7 +112,7 @@ Public Class TdsWriter
         Binary
     End Enum
 
-    Public Shared Function TypeOf_(declared As String, values As IEnumerable(Of Object)) As ColumnType
+    Public Shared Function ColumnTypeOf(declared As String, values As IEnumerable(Of Object)) As ColumnType
         Select Case declared.Trim().ToLowerInvariant()
             Case "int", "smallint", "tinyint" : Return ColumnType.Int
             Case "bigint" : Return ColumnType.BigInt
