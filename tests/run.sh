@@ -8,7 +8,8 @@ dotnet build "$root/src/NaleznosciMagazyn.vbproj" -c Release -nologo -v q
 dotnet build "$root/stubs/SqlServerStandIn/SqlServerStandIn.vbproj" -c Release -nologo -v q
 dotnet build "$root/tests/NaleznosciMagazyn.Tests/NaleznosciMagazyn.Tests.vbproj" -c Release -nologo -v q
 # Form1 finds its script file from the command line up to the first dot, so the runner runs from
-# a folder whose path has none.
+# a folder whose path has none. A message box that no test answers would wait forever, hence the
+# timeout.
 run=/tmp/naleznosci_testy
 data="$(mktemp -d)"
 rm -rf "$run" && mkdir -p "$run"
@@ -26,7 +27,7 @@ for i in $(seq 1 50); do grep -q listening "$data/standin.log" && break; sleep 0
 cd "$run"
 status=0
 NALEZNOSCI_SERWER="127.0.0.1,$port" LANG=pl_PL.UTF-8 MONO_IOMAP=all \
-  xvfb-run -a mono "$run/xunit.console.exe" "$run/NaleznosciMagazyn.Tests.dll" -noappdomain -parallel none "$@" | tee "$data/tests.log" || status=$?
+  timeout 900 xvfb-run -a mono "$run/xunit.console.exe" "$run/NaleznosciMagazyn.Tests.dll" -noappdomain -parallel none "$@" | tee "$data/tests.log" || status=$?
 summary=$(grep -o 'Total: [0-9]*, Errors: [0-9]*, Failed: [0-9]*, Skipped: [0-9]*' "$data/tests.log" | tail -n 1 | tr -dc '0-9 ')
 read -r total errors failed skipped <<< "$summary"
 echo "$((total - errors - failed - skipped)) passed, $((errors + failed)) failed, $skipped skipped"

@@ -15,7 +15,7 @@ Public Class KonfiguracjaTesty
 
     <Fact>
     Public Sub Konfiguracja_PierwszeUzycieTworzyTabele_ZapisAktualizacjaOdczyt()
-        Using firma As SqlConnection = Polacz("GT_Firma")
+        Using firma As SqlConnection = Polacz("GT_Firma"), okna As New Okna
             UsunTabele(firma)
             Dim pierwsza As New Konfiguracja_RALSAZA(firma, 1, 901)
             Assert.Equal(1, CInt(Wartosc(firma, "SELECT ido_wartosc FROM ins_ident WHERE ido_nazwa = 'ralsaza_konfiguracja'")))
@@ -42,12 +42,13 @@ Public Class KonfiguracjaTesty
             Assert.Equal(New Date(1800, 1, 1), odczyt.VDate2)
             Assert.Equal("druga", New Konfiguracja_RALSAZA(firma, 2, 901).VStr1)
             Assert.Equal(2L, CLng(Wartosc(firma, "SELECT COUNT(DISTINCT konf_id) FROM ralsaza_konfiguracja WHERE konf_prgId = 901")))
+            Assert.Empty(okna.Teksty)
         End Using
     End Sub
 
     <Fact>
     Public Sub Konfiguracja_StaraTabelaBezDat_DostajeKolumnyDat()
-        Using firma As SqlConnection = Polacz("GT_Firma")
+        Using firma As SqlConnection = Polacz("GT_Firma"), okna As New Okna
             UsunTabele(firma)
             Wykonaj(firma, "CREATE TABLE ralsaza_konfiguracja (konf_id int NOT NULL, konf_prgId int NOT NULL, konf_konfId int NOT NULL, konf_int1 int NULL, konf_int2 int NULL, konf_int3 int NULL, konf_int4 int NULL, konf_int5 int NULL, konf_int6 int NULL, konf_int7 int NULL, konf_int8 int NULL, konf_int9 int NULL, konf_int10 int NULL, konf_money1 money NULL, konf_money2 money NULL, konf_money3 money NULL, konf_money4 money NULL, konf_money5 money NULL, konf_bool1 bit NULL, konf_bool2 bit NULL, konf_bool3 bit NULL, konf_bool4 bit NULL, konf_bool5 bit NULL, konf_bool6 bit NULL, konf_bool7 bit NULL, konf_bool8 bit NULL, konf_bool9 bit NULL, konf_bool10 bit NULL, konf_str1 varchar(255) NULL, konf_str2 varchar(255) NULL, konf_str3 varchar(255) NULL, konf_str4 varchar(255) NULL, konf_str5 varchar(255) NULL, konf_str6 varchar(255) NULL, konf_str7 varchar(255) NULL, konf_strL8 varchar(5000) NULL, konf_strL9 varchar(5000) NULL, konf_strL10 varchar(5000) NULL)",
                     "INSERT INTO ralsaza_konfiguracja (konf_id, konf_prgId, konf_konfId, konf_str1) VALUES (1, 902, 1, 'stara')",
@@ -58,12 +59,13 @@ Public Class KonfiguracjaTesty
             stara.VDate5 = New Date(2026, 12, 16)
             Assert.True(stara.WriteConfig())
             Assert.Equal(New Date(2026, 12, 16), New Konfiguracja_RALSAZA(firma, 1, 902).VDate5)
+            Assert.Empty(okna.Teksty)
         End Using
     End Sub
 
     <Fact>
     Public Sub SprawdzNip_BezSpacjiKresekIPL_ZTabeliWedlugFlagi()
-        Using firma As SqlConnection = Polacz("GT_Firma")
+        Using firma As SqlConnection = Polacz("GT_Firma"), okna As New Okna
             Assert.True(SprawdzNip(firma, "PL 526 000 12 46", False, Nothing))
             Assert.False(SprawdzNip(firma, "526-000-12-47", False, Nothing))
             Dim transakcja As SqlTransaction = firma.BeginTransaction()
@@ -74,6 +76,7 @@ Public Class KonfiguracjaTesty
             Assert.False(SprawdzNip(firma, "9999999999", False, transakcja))
             transakcja.Rollback()
             Assert.True(SprawdzNip(firma, "526-000-12-46", True, Nothing))
+            Assert.Empty(okna.Teksty)
         End Using
     End Sub
 

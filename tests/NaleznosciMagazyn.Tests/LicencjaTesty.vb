@@ -2,11 +2,12 @@ Public Class LicencjaTesty
 
     <Fact>
     Public Sub Licencja_BezPliku_DzialaTylkoPodmiotDemo()
-        Using demo As SqlConnection = Polacz("GT_Demo"), firma As SqlConnection = Polacz("GT_Firma")
+        Using demo As SqlConnection = Polacz("GT_Demo"), firma As SqlConnection = Polacz("GT_Firma"), okna As New Okna
             Assert.True(New RALSAZALicense(Form1.ProgramNumer, Form1.MinWersjaUprawenien).ReadLicenseDB(demo, False, "", False))
             Assert.True(SprawdzNip(demo, Form1.AllowedTaxId, False, Nothing))
             Assert.True(New RALSAZALicense(Form1.ProgramNumer, Form1.MinWersjaUprawenien).ReadLicenseDB(firma, False, "", False))
             Assert.False(SprawdzNip(firma, Form1.AllowedTaxId, False, Nothing))
+            Assert.Empty(okna.Teksty)
         End Using
     End Sub
 

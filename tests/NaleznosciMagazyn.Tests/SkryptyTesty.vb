@@ -29,8 +29,8 @@ Public Class SkryptyTesty
     <Fact>
     Public Sub Przywrocenie_UsuwaZainstalowanaProcedure()
         Dim glowne As Form1 = OknoGlowne()
-        Assert.True(glowne.skrypt(False, False))
         Using okna As New Okna(Sub(o) Okna.Zamknij(o, DialogResult.Yes))
+            Assert.True(glowne.skrypt(False, False))
             Assert.True(glowne.skrypt(True))
             Assert.Equal("Odinstalowano procedury...", okna.Teksty.Last())
         End Using
