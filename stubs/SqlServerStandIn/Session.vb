@@ -185,8 +185,8 @@ Public Class Session
         End Using
     End Function
 
-    Private Function Scalar(sql As String) As Object
-        Using c As SqliteCommand = Command(sql, Nothing)
+    Private Function Scalar(sql As String, Optional parameters As Dictionary(Of String, Object) = Nothing) As Object
+        Using c As SqliteCommand = Command(sql, parameters)
             Return c.ExecuteScalar()
         End Using
     End Function
@@ -292,8 +292,8 @@ Public Class Session
     ''' Procedures, views and functions are kept with their text in the catalog and not run.
     ''' </summary>
     Private Sub ModuleStatement(verb As String, kind As String, name As String, text As String)
-        Dim exists As Boolean = CLng(Scalar("SELECT COUNT(*) FROM sysobjects WHERE name = '" & name.Replace("'", "''") & "'")) > 0
         Dim parameters As New Dictionary(Of String, Object) From {{"@name", name}, {"@xtype", If(kind = "VIEW", "V", If(kind = "FUNCTION", "FN", "P"))}, {"@text", text}}
+        Dim exists As Boolean = CLng(Scalar("SELECT COUNT(*) FROM sysobjects WHERE name = @name", parameters)) > 0
         Select Case verb
             Case "CREATE"
                 If exists Then Throw New Exception("There is already an object named '" & name & "' in the database.")
