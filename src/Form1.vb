@@ -207,10 +207,9 @@ Public Class Form1
         End If
 
         Try
-            ' Quotes are stripped and everything from the first dot on is dropped before taking
-            ' the directory. For example, C:\Prog\App.exe becomes C:\Prog\App, giving
-            ' C:\Prog\naleznosci_mag.sql.trc.
-            SQLSkryptFile = IO.Path.GetDirectoryName(IO.Path.GetFullPath(System.Environment.CommandLine.Replace("""", "").Split(CType(".", Char))(0))) + "\naleznosci_mag.sql.trc"
+            ' The script file is looked for beside the program's own file. For example,
+            ' C:\Prog.1\App.exe gives C:\Prog.1\naleznosci_mag.sql.trc.
+            SQLSkryptFile = IO.Path.GetDirectoryName(IO.Path.GetFullPath(System.Environment.GetCommandLineArgs(0).Replace("""", ""))) + "\naleznosci_mag.sql.trc"
             If Not IO.File.Exists(SQLSkryptFile) Then
                 blad("Brak pliku ze skryptami SQL: " & SQLSkryptFile, Nothing, Nothing, Nothing)
                 End

@@ -151,14 +151,14 @@ Public Class RALSAZADemoInfo
         'Color
         If InfoTxt.Contains("<b>") OrElse InfoTxt.Contains("<i>") OrElse InfoTxt.Contains("<c>") OrElse InfoTxt.Contains("<l>") OrElse InfoTxt.Contains("<r>") OrElse InfoTxt.Contains("<d>") Then
             LInfoTxt = InfoTxt
-            InfoTxt = InfoTxt.Replace("<b>", "").Replace("</b>", "").Replace("<i>", "").Replace("</i>", "").Replace("<c>", "").Replace("<d>", "").Replace("<l>", "").Replace("<r>", "")
+            InfoTxt = InfoTxt.Replace("<b>", "").Replace("</b>", "").Replace("<i>", "").Replace("</i>", "").Replace("<c>", "").Replace("</c>", "").Replace("<d>", "").Replace("<l>", "").Replace("<r>", "")
         End If
         InfoTxt = InfoTxt.Replace("\>", ">").Replace("\>", ">")
 
         If LInfoTxt.Length > 0 Then
             LicForm.tx_info.Text = LInfoTxt
             Application.DoEvents()
-            LInfoTxt = LicForm.tx_info.Rtf.Replace("<b>", "\b ").Replace("</b>", "\b0 ").Replace("<i>", "\i ").Replace("</i>", "\i0 ").Replace("<c>", "\qc ").Replace("</c>", "\pard ").Replace("<l>", "\ql ").Replace("<d>", "\pard ").Replace("<r>", "\qr")
+            LInfoTxt = LicForm.tx_info.Rtf.Replace("<b>", "\b ").Replace("</b>", "\b0 ").Replace("<i>", "\i ").Replace("</i>", "\i0 ").Replace("<c>", "\qc ").Replace("</c>", "\pard ").Replace("<l>", "\ql ").Replace("<d>", "\pard ").Replace("<r>", "\qr ")
             Try
                 LicForm.tx_info.Rtf = LInfoTxt
             Catch ex As Exception

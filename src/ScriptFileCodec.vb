@@ -222,8 +222,8 @@ Public Class ScriptFileCodec
                 Catch ex As Exception
                     PBlad = -4
                     Try
-                        fo_s.Close()
-                        fo.Close()
+                        If fo_s IsNot Nothing Then fo_s.Close()
+                        If fo IsNot Nothing Then fo.Close()
                         fx.Close()
                     Catch ex2 As Exception
 
@@ -314,9 +314,9 @@ Public Class ScriptFileCodec
             Catch ex As Exception
                 PBlad = -4
                 Try
-                    fo.Close()
-                    fx_s.Close()
-                    fx.Close()
+                    If fo IsNot Nothing Then fo.Close()
+                    If fx_s IsNot Nothing Then fx_s.Close()
+                    If fx IsNot Nothing Then fx.Close()
                 Catch ex2 As Exception
 
                 End Try
@@ -405,6 +405,7 @@ Public Class ScriptFileCodec
             rr = New StreamReader(fx_s)
 
             WynikStr = rr.ReadToEnd
+            rr.Close()
         Else
             If PPlikMemoryStream Then
                 rr = New StreamReader(PCompressMemFile)
@@ -413,6 +414,7 @@ Public Class ScriptFileCodec
                 'plik nieskompresowany
                 rr = New StreamReader(fx)
                 WynikStr = rr.ReadToEnd
+                rr.Close()
 
             End If
 
@@ -497,6 +499,7 @@ Public Class ScriptFileCodec
 
             ' At most 1,024,000 bytes are returned; longer content is cut off.
             WynikBufor = rr.ReadBytes(1024000)
+            rr.Close()
         Else
             If PPlikMemoryStream Then
                 rr = New BinaryReader(PCompressMemFile)
@@ -505,6 +508,7 @@ Public Class ScriptFileCodec
                 'plik nieskompresowany
                 rr = New BinaryReader(fx)
                 WynikBufor = rr.ReadBytes(1024000)
+                rr.Close()
 
             End If
 
@@ -612,13 +616,13 @@ Public Class ScriptFileCodec
     End Function
 
     ''' <summary>
-    ''' Splits the section into batches wherever a line starts with GO. Example: "A" CRLF "GO" CRLF
-    ''' "B" gives "A" and "B" after Trim.
+    ''' Splits the section into batches wherever a line starts with the word GO. Example: "A" CRLF
+    ''' "GO" CRLF "B" gives "A" and "B" after Trim.
     ''' </summary>
     Public Function ReadSqlScript(ByVal fn As String) As String()
         Dim table_skrypt As String()
         Dim tmpstr As String = CzytajSekcjeDanych(fn)
-        tmpstr = tmpstr.Replace(vbCrLf & "GO", vbCrLf & Chr(245))
+        tmpstr = Text.RegularExpressions.Regex.Replace(tmpstr, vbCrLf & "GO\b", vbCrLf & Chr(245))
         table_skrypt = tmpstr.Split(Chr(245))
 
         Dim i As Integer
@@ -642,30 +646,33 @@ Public Class ScriptFileCodec
         If result <> 0 Then
             Return ""
         End If
-        While Not Me.EOF And Not end_record And Me.BladNr = 0
-            tmplinear = Me.ReadCompressedLine
-            If Me.BladNr = 0 Then
-                If begin_record Then
-                    If StrComp(tmplinear.Trim, "**** END: " & fn.Trim) = 0 Then
-                        end_record = True
-                    Else
-                        ' A line read as the last line of the stream is not added. A section left
-                        ' open to the end of the file therefore loses its last line.
-                        If Not Me.EOF Then
-                            tmpstr = tmpstr & tmplinear & Wspolne_RALSAZA.NewLine(1)
-                        End If
+        Try
+            While Not Me.EOF And Not end_record And Me.BladNr = 0
+                tmplinear = Me.ReadCompressedLine
+                If Me.BladNr = 0 AndAlso tmplinear IsNot Nothing Then
+                    If begin_record Then
+                        If StrComp(tmplinear.Trim, "**** END: " & fn.Trim) = 0 Then
+                            end_record = True
+                        Else
+                            ' A line read as the last line of the stream is not added. A section left
+                            ' open to the end of the file therefore loses its last line.
+                            If Not Me.EOF Then
+                                tmpstr = tmpstr & tmplinear & Wspolne_RALSAZA.NewLine(1)
+                            End If
 
+                        End If
+                    Else
+                        If StrComp(tmplinear.Trim, "**** BEGIN: " & fn.Trim) = 0 Then
+                            begin_record = True
+                        End If
                     End If
-                Else
-                    If StrComp(tmplinear.Trim, "**** BEGIN: " & fn.Trim) = 0 Then
-                        begin_record = True
-                    End If
+
                 End If
 
-            End If
-
-        End While
-        Me.CloseReadLine()
+            End While
+        Finally
+            Me.CloseReadLine()
+        End Try
 
         Return tmpstr
 

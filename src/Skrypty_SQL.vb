@@ -68,8 +68,9 @@ Public Class Skrypty_SQL
         Dim DoInicjacji As Boolean = False
 
         If (PozwolNaNieszyfrowanyPlik And PlikMemStream IsNot Nothing And nazwa_pliku.Trim.Length = 0) OrElse System.IO.File.Exists(nazwa_pliku) Then
-            ' The source is stored before parsing. If parsing fails, Pinitialized stays False, so
-            ' these values are ignored.
+            ' The source is stored before parsing. Pinitialized turns False here and True again only
+            ' if parsing succeeds, so a failed source is ignored.
+            Pinitialized = False
             PPlikMemStream = PlikMemStream
             PPozwolNaNieszyfrowanyPlik = PozwolNaNieszyfrowanyPlik
             Pfilename = nazwa_pliku
@@ -240,21 +241,21 @@ Public Class Skrypty_SQL
 
                 func = ""
                 If tmplinear.Contains("CREATEVIEW") Or tmplinear.Contains("CREATEPROCEDURE") Or tmplinear.Contains("CREATEFUNCTION") Then
-                    tmpstr2 = Reader.ReadLine
+                    tmpstr2 = If(Reader.ReadLine, "")
 
                     tmpstr = tmpstr2.ToUpper
 
                     tmpstr = tmpstr.Replace(" ", "")
                     tmpstr = tmpstr.Replace(vbTab, "")
                     tmpstr = tmpstr.Trim
-                    ' Case one: WITH is on the CREATE line. ENCRYPTION is appended to that line
-                    ' unless it already appears on it or on the next line.
-                    If tmplinear.Contains("WITH") Then
-                        If Not (tmplinear.Contains("ENCRYPTION") Or tmpstr2.Contains("ENCRYPTION")) Then
+                    ' Case one: the word WITH is on the CREATE line. ENCRYPTION is appended to that
+                    ' line unless it already appears on it or on the next line.
+                    If Text.RegularExpressions.Regex.IsMatch(linear, "(?i)\bWITH\b") Then
+                        If Not (tmplinear.Contains("ENCRYPTION") Or tmpstr.Contains("ENCRYPTION")) Then
                             linear = linear & ", ENCRYPTION"
                         End If
 
-                    ElseIf tmpstr.Contains("WITH") Then
+                    ElseIf Text.RegularExpressions.Regex.IsMatch(tmpstr2, "(?i)\bWITH\b") Then
                         If Not (tmpstr.Contains("ENCRYPTION")) Then
                             tmpstr2 = tmpstr2 & ", ENCRYPTION"
                         End If

@@ -7,10 +7,10 @@ port="${NALEZNOSCI_PORT:-14331}"
 dotnet build "$root/src/NaleznosciMagazyn.vbproj" -c Release -nologo -v q
 dotnet build "$root/stubs/SqlServerStandIn/SqlServerStandIn.vbproj" -c Release -nologo -v q
 dotnet build "$root/tests/NaleznosciMagazyn.Tests/NaleznosciMagazyn.Tests.vbproj" -c Release -nologo -v q
-# Form1 finds its script file from the command line up to the first dot, so the runner runs from
-# a folder whose path has none. A message box that no test answers would wait forever, hence the
-# timeout.
-run=/tmp/naleznosci_testy
+# Form1 finds its script file beside the program it runs in, here the runner, whose folder has a
+# dot in its path as a user's folder may. A message box that no test answers would wait forever,
+# hence the timeout.
+run=/tmp/naleznosci.testy
 data="$(mktemp -d)"
 rm -rf "$run" && mkdir -p "$run"
 cp -r "$root/tests/NaleznosciMagazyn.Tests/bin/Release/net48/." "$run/"

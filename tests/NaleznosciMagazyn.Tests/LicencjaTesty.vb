@@ -63,7 +63,8 @@ Public Class LicencjaTesty
                                   Okna.Zamknij(o, DialogResult.OK)
                               End If
                           End Sub
-            Assert.Equal(0, RALSAZADemoInfo.DemoInfoMsgBox(demo, Form1.ProgramNumer, "<c><b>Wybierz jak chcesz wczytać licencję</b>", True, True, False, True))
+            Assert.Equal(0, RALSAZADemoInfo.DemoInfoMsgBox(demo, Form1.ProgramNumer, "<c><b>Wybierz jak chcesz wczytać licencję</b></c><r>Serwis", True, True, False, True))
+            Assert.Contains("Serwis", okna.Teksty(0))
             Dim komunikaty As List(Of String) = okna.Teksty.Skip(1).Where(Function(t) Not t.Contains("Cancel")).ToList()
             Assert.StartsWith("Bład odczytu danych z serwera WWW", komunikaty(0))
             Assert.Equal({"Błąd pobrania licencji do programu", "Nie udało się przedłużyć wersji DEMO", "Błąd wczytania licencji"}, komunikaty.Skip(1))

@@ -54,7 +54,7 @@ Public Class SkryptyTesty
         IO.File.Delete(plik & ".trc")
         IO.File.WriteAllText(plik, String.Join(vbCrLf, "**** BEGIN: DEKLARACJA_SKRYPTOW", "1,Test", "**** END: DEKLARACJA_SKRYPTOW",
             "**** BEGIN: DEKLARACJA_SKRYPTOW_POZYCJA", "1,166,175,INSTALUJ,PRZYWROC", "**** END: DEKLARACJA_SKRYPTOW_POZYCJA",
-            "**** BEGIN: INSTALUJ", "CREATE PROCEDURE dbo.nm_Test", "AS", "SELECT 1", "GO", "SELECT * FROM dbo.brak_tabeli", "GO", "**** END: INSTALUJ", ""))
+            "**** BEGIN: INSTALUJ", "CREATE PROCEDURE dbo.nm_Test @Withdraw int", "AS", "SELECT 1", "GO", "SELECT * FROM dbo.brak_tabeli", "GO", "CREATE VIEW dbo.v_Test AS SELECT 1", "**** END: INSTALUJ", ""))
         Assert.Equal(0, New ScriptFileCodec(plik, 8).Encrypt(plik, 8))
         Dim glowne As New Form1
         glowne.MyConn.SqlConn = Polacz("GT_Demo")
@@ -62,6 +62,7 @@ Public Class SkryptyTesty
         Dim programu As Skrypty_SQL = Form1.SQLSkryptyTabele
         Try
             Form1.SQLSkryptyTabele = New Skrypty_SQL(plik & ".trc", 8)
+            Assert.StartsWith("CREATE PROCEDURE dbo.nm_Test @Withdraw int" & vbLf & "WITH ENCRYPTION" & vbLf & "AS", Form1.SQLSkryptyTabele.ReadSqlScript("INSTALUJ", True)(0))
             Using okna As New Okna
                 Assert.False(glowne.skrypt(False, False))
                 Assert.StartsWith("Błąd wykonania skryptów SQL", okna.Teksty.Single())
@@ -89,9 +90,11 @@ Public Class SkryptyTesty
         Dim napis As String = Nothing
         Assert.Equal(0, spakowany.DeszyfrujToString(napis))
         Assert.Equal(tresc, napis)
+        IO.File.Open(plik & ".trc", IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.None).Close()
         Dim bajty() As Byte = Nothing
         Assert.Equal(0, spakowany.DeszyfrujToByte(bajty))
         Assert.Equal(IO.File.ReadAllBytes(plik), bajty)
+        IO.File.Open(plik & ".trc", IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.None).Close()
         Assert.Equal(-6, spakowany.Decrypt())
         IO.File.WriteAllText(plik, "stary")
         Assert.Equal(0, spakowany.Decrypt(True))
