@@ -219,7 +219,7 @@ Public Class Form1
             ' this path is not checked for existence here.
             SQLSkryptFile = IO.Directory.GetCurrentDirectory + "\naleznosci_mag.sql.trc"
         End Try
-        If Not SQLSkryptyTabele.Init_Skrypty_SQL_Tabele(SQLSkryptFile, 8, False, Nothing) Then
+        If Not SQLSkryptyTabele.Init_Skrypty_SQL_Tabele(SQLSkryptFile, ProgramNumer, False, Nothing) Then
             blad("Błąd ładowania skryptów SQL", Nothing, Nothing, Nothing)
             End
         End If
