@@ -22,7 +22,7 @@ Public Class Form1
     Public Shared SQLSkryptyTabele As New Skrypty_SQL(Nothing, -1, False, Nothing)
     Public Shared ProgramNumer As Byte = 8
 
-    Public Overloads Function skrypt(ByVal oryginalna As Boolean, Optional ByVal pytajsie As Boolean = True) As Boolean
+    Public Function skrypt(ByVal oryginalna As Boolean, Optional ByVal pytajsie As Boolean = True) As Boolean
         skrypt = False
         Dim skryptFile As String
         Dim linie() As String
@@ -111,7 +111,7 @@ Public Class Form1
 
         'wybór podmiotu
         MyConn.GTNazwaPodmiotu = fm_Konfig_Bazy.SQLWybranyPodmiot
-        MyConn.GTPodmiotIdx = CInt(fm_Konfig_Bazy.SQLIntWybranyPodmiot)
+        MyConn.GTPodmiotIdx = fm_Konfig_Bazy.SQLIntWybranyPodmiot
         MyConn.SqlBaza = fm_Konfig_Bazy.SQLWybranaBaza
         MyConn.SqlLogin = fm_Konfig_Bazy.SQLServerLogin.Trim
 
