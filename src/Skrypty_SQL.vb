@@ -74,7 +74,7 @@ Public Class Skrypty_SQL
             PPlikMemStream = PlikMemStream
             PPozwolNaNieszyfrowanyPlik = PozwolNaNieszyfrowanyPlik
             Pfilename = nazwa_pliku
-            Dim Deszyfruj As New NaleznosciMagazyn.ScriptFileCodec(nazwa_pliku, wersja_programu, PPozwolNaNieszyfrowanyPlik, PPlikMemStream)
+            Dim Deszyfruj As New ScriptFileCodec(nazwa_pliku, wersja_programu, PPozwolNaNieszyfrowanyPlik, PPlikMemStream)
             ' *--- Deklaracja Skryptów Poszczegolne skrypty ze numurem
             tmpstr = Deszyfruj.CzytajSekcjeDanych("DEKLARACJA_SKRYPTOW")
             If Deszyfruj.BladNr = 0 Then
@@ -110,8 +110,8 @@ Public Class Skrypty_SQL
         Dim linear As String
         ' Lines are split on CR only, so each following line still starts with LF. Val skips line
         ' feeds, so the numeric id is not affected.
-        For Each linear In tmpstr.Split(Chr(13))
-            tablica = linear.Split(CChar(","))
+        For Each linear In tmpstr.Split(ControlChars.Cr)
+            tablica = linear.Split(","c)
             ' Lines with any other field count are skipped silently, including blank lines and
             ' names that contain a comma.
             If tablica.Length = 5 Then
@@ -144,9 +144,9 @@ Public Class Skrypty_SQL
         Dim iterator_tablicy As Integer
         Dim linear As String
         ' The same CR-only split applies here. The LF left in front of the id is skipped by Val.
-        For Each linear In tmpstr.Split(CChar(Chr(13)))
+        For Each linear In tmpstr.Split(ControlChars.Cr)
             Try
-                tablica = linear.Split(CChar(","))
+                tablica = linear.Split(","c)
                 If tablica.Length = 2 Then
                     iterator_tablicy = tbl_wlasne_skrypty.Length
                     ReDim Preserve tbl_wlasne_skrypty(iterator_tablicy)
