@@ -7,7 +7,7 @@ Public Class RALSAZADemoInfo
     Private LProgramId As Integer = 0
     Private LLicencjaBR As Boolean = False
 
-    Private Sub Form1_Shown(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Shown
+    Private Sub RALSAZADemoInfo_Shown(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Shown
         Wspolne_RALSAZA.MeTopMost(Me)
     End Sub
 
