@@ -653,7 +653,6 @@ Public Class Konfiguracja_RALSAZA
     ''' </summary>
     Public Function WriteConfig(Optional SQLConnection As SqlConnection = Nothing, Optional transSQL As SqlTransaction = Nothing) As Boolean
         Dim RetBool As Boolean = True
-        Dim tbl As New DataTable
         Dim tmpRKonfId As Integer
 
         If Pinitialized = False Then Return False
@@ -963,9 +962,7 @@ Public Class Konfiguracja_RALSAZA
     ''' not come back as empty. A value that contains the separator is split into extra elements.
     ''' </summary>
     Public Shared Function DekodujParametry(ParamStr As String) As String()
-        Dim ParamArr() As String
-        ParamArr = ParamStr.Split(New String() {Chr(254) & Chr(251)}, StringSplitOptions.None)
-        Return ParamArr
+        Return ParamStr.Split(New String() {Chr(254) & Chr(251)}, StringSplitOptions.None)
     End Function
 
     ''' <summary>
